@@ -474,6 +474,24 @@ Module ModuleServicePlus
                 rd.Read()
                 rd.Close()
                 cmd.Dispose()
+
+                strsql = "SELECT etcno,pcid,username,usersession,ipaddress,appversionid,logintimestamp FROM loginsession WHERE usersession=@usersession;"
+                cmd = New SqlCommand(strsql, dbcn)
+                cmd.Parameters.AddWithValue("@usersession", usersession.Trim)
+                rd = cmd.ExecuteReader
+                rd.Read()
+                If rd.HasRows Then ' If Session exists, fill it in
+                    us.etcno = rd("etcno")
+                    us.pcid = rd("pcid")
+                    us.username = rd("username")
+                    us.usersession = rd("usersession")
+                    us.ipaddress = rd("ipaddress")
+                    us.appversionid = rd("appversionid")
+                    us.logintimestamp = rd("logintimestamp")
+                    mbOKxx = True
+                End If
+                rd.Close()
+                cmd.Dispose()
                 DBdisConnect1(dbcn)
 
 

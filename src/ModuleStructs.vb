@@ -14,7 +14,7 @@ Module ModuleStructs
         cnLocal.CursorLocation = 3
         cnLocal = New ADODB.ConnectionClass
         cnLocal.CommandTimeout = 0
-        cnLocal.ConnectionString = " PROVIDER=SQLOLEDB;SERVER=dbserver.example;UID=YOUR_DB_USER;PWD=YOUR_DB_PASSWORD;DATABASE=PETC_LORRALIX_NEW"
+        cnLocal.ConnectionString = System.Configuration.ConfigurationManager.ConnectionStrings("ADODB").ConnectionString
 
         cnLocal.Open()
 

@@ -210,13 +210,25 @@ Partial Public Class Service1
     End Function
     <WebMethod()> _
     Public Function MachineInfo(ByVal etcno As String, ByVal filename As String, ByVal productname As String, ByVal productversion As String) As String
+        Dim varResult As String = ""
         Try
-            Dim varResult As String = ""
+            Dim cn As New SqlConnection
+            If DBConnect1(cn) Then
+                Dim s As String = "UPDATE TblMachine2 SET ProductName = @productname, ProductVersion = @productversion WHERE etcno = @etcno AND OrigFilename = @filename;"
+                Dim c As New SqlCommand(s, cn)
+                c.Parameters.AddWithValue("@productname", If(productname, ""))
+                c.Parameters.AddWithValue("@productversion", If(productversion, ""))
+                c.Parameters.AddWithValue("@etcno", etcno.Trim)
+                c.Parameters.AddWithValue("@filename", If(filename, ""))
+                c.ExecuteNonQuery()
+                c.Dispose()
+                DBdisConnect1(cn)
+            End If
             varResult = 1
         Catch ex As Exception
             Return ret
         End Try
-        Return ret
+        Return varResult
     End Function
 
     <WebMethod()> _
@@ -495,11 +507,24 @@ Partial Public Class Service1
     <WebMethod()> _
     Public Function GetTblCONDUCTNAME(ByVal ETCNO As String, ByVal conductname As String, ByRef CONDUCTLIST As DataSet) As DataSet
         Try
+            CONDUCTLIST = New DataSet
+            Dim CN1 As New SqlConnection
 
+            If DBConnect1(CN1) Then
+                Dim SQL As String = "SELECT DISTINCT * FROM TBLCONDUCT where etcno = @etcno AND CONCAT(LTRIM(RTRIM(firstconduct)), ' ', LTRIM(RTRIM(lastconduct))) = @conductname;"
+
+                Dim DP As New SqlDataAdapter(SQL, CN1)
+                DP.SelectCommand.Parameters.AddWithValue("@etcno", ETCNO)
+                DP.SelectCommand.Parameters.AddWithValue("@conductname", If(conductname, ""))
+                DP.Fill(CONDUCTLIST, "CONDUCTLIST")
+                DP.Dispose()
+
+                DBdisConnect1(CN1)
+            End If
         Catch ex As Exception
             ret = ex.Message
         End Try
-
+        Return CONDUCTLIST
     End Function
 
     <WebMethod()> _
@@ -615,7 +640,7 @@ Partial Public Class Service1
                     SQL3 = "UPDATE tblMVType2 " & _
                             " SET swiupdated = @swiupdated" & _
                             " WHERE PETCNO=@PETCNO AND swiUpdated = 1;"
-                    Dim sqlcmd As New SqlCommand(SQL3, CN1)
+                    Dim sqlcmd As New SqlCommand(SQL3, cnX)
                     sqlcmd.Parameters.AddWithValue("@PETCNO", ETCNO.Trim)
                     sqlcmd.Parameters.AddWithValue("@swiUpdated", 0)
                     ret = sqlcmd.ExecuteNonQuery()
@@ -770,7 +795,7 @@ Partial Public Class Service1
                     SQL3 = "UPDATE tblmodel2 " & _
                             " SET swiupdated = @swiupdated" & _
                             " WHERE PETCNO=@PETCNO AND swiUpdated = 1;"
-                    Dim sqlcmd As New SqlCommand(SQL3, CN1)
+                    Dim sqlcmd As New SqlCommand(SQL3, cnX)
                     sqlcmd.Parameters.AddWithValue("@PETCNO", ETCNO.Trim)
                     sqlcmd.Parameters.AddWithValue("@swiUpdated", 0)
                     ret = sqlcmd.ExecuteNonQuery()
@@ -1525,7 +1550,7 @@ Partial Public Class Service1
                 dr2 = cmd3.ExecuteReader()
                 dr2.Read()
                 If dr2.HasRows Then
-
+                    varValue = dr2.Item("username").ToString
                 End If
             End If
         Catch ex As Exception

@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="Service1.asmx.vb" Class="NewWebService.Service1" %>
