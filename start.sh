@@ -8,18 +8,18 @@ export MONO_IOMAP=all
 dotnet build src/NewWebService.vbproj -nologo -v q
 dotnet build stubs/SqlServer/SqlServer.vbproj -nologo -v q
 
-pg_ctlcluster $(pg_lsclusters -h | awk 'NR==1 {print $1, $2}') start 2>/dev/null || true
+pg_ctlcluster $(pg_lsclusters -h | awk 'NR==1 {print $1, $2}') start < /dev/null > /tmp/petc-pg.log 2>&1 || true
 until su postgres -c "psql -q -c \"ALTER USER postgres PASSWORD 'postgres'\"" 2>/dev/null; do sleep 1; done
 
 pkill -f 'SqlServer.dll' || true
 pkill -f 'fastcgi-mono-server4' || true
 nginx -s quit 2>/dev/null || true
 sleep 1
-nohup dotnet stubs/SqlServer/bin/SqlServer.dll src/App_Data/schema.sql > /tmp/petc-sqlserver.log 2>&1 &
+nohup dotnet stubs/SqlServer/bin/SqlServer.dll src/App_Data/schema.sql < /dev/null > /tmp/petc-sqlserver.log 2>&1 &
 for i in $(seq 60); do grep -q listening /tmp/petc-sqlserver.log && break; sleep 1; done
 grep -q listening /tmp/petc-sqlserver.log || { cat /tmp/petc-sqlserver.log; exit 1; }
 
-nohup fastcgi-mono-server4 /applications=/:"$root/src" /socket=tcp:127.0.0.1:9000 > /tmp/petc-fastcgi.log 2>&1 &
+nohup fastcgi-mono-server4 /applications=/:"$root/src" /socket=tcp:127.0.0.1:9000 < /dev/null > /tmp/petc-fastcgi.log 2>&1 &
 cat > /tmp/petc-nginx.conf <<CONF
 events {}
 http {
@@ -35,5 +35,5 @@ http {
   }
 }
 CONF
-nginx -c /tmp/petc-nginx.conf
+nginx -c /tmp/petc-nginx.conf < /dev/null > /tmp/petc-nginx.log 2>&1
 echo "serving http://127.0.0.1:8080/Service1.asmx"
