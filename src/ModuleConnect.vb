@@ -1,13 +1,15 @@
 Imports System.Configuration
+Imports System.Data.Common
 Imports System.Data.SqlClient
 Imports MySql.Data.MySqlClient
 
 Module ModuleConnect
 
     ' Each DBConnect puts a new connection, built from its setting in Web.config, into cn and opens it.
-    Private Function OpenConnection(ByVal name As String, ByRef cn As SqlConnection) As Boolean
+    Private Function OpenConnection(Of T As {DbConnection, New})(ByVal name As String, ByRef cn As T) As Boolean
         Try
-            cn = New SqlConnection(ConfigurationManager.ConnectionStrings(name).ConnectionString)
+            cn = New T
+            cn.ConnectionString = ConfigurationManager.ConnectionStrings(name).ConnectionString
             cn.Open()
             Return True
         Catch ex As Exception
@@ -44,13 +46,7 @@ Module ModuleConnect
     End Function
 
     Public Function MySqlDBConnectMysql(ByRef cn As MySqlConnection) As Boolean
-        Try
-            cn = New MySqlConnection(ConfigurationManager.ConnectionStrings("MySqlDBConnectMysql").ConnectionString)
-            cn.Open()
-            Return True
-        Catch ex As Exception
-            Return False
-        End Try
+        Return OpenConnection("MySqlDBConnectMysql", cn)
     End Function
 
     Public Function MyCon1() As SqlConnection

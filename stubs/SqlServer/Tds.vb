@@ -97,14 +97,6 @@ Public Class TdsReader
         Pos += n
         Return r
     End Function
-    Public Function UInt(n As Integer) As Long   ' unsigned little-endian integer of n bytes
-        Dim v As Long = 0
-        For i As Integer = n - 1 To 0 Step -1
-            v = (v << 8) Or Data(Pos + i)
-        Next
-        Pos += n
-        Return v
-    End Function
     Public Function UniStr(chars As Integer) As String
         Dim s As String = Encoding.Unicode.GetString(Data, Pos, chars * 2)
         Pos += chars * 2
@@ -141,16 +133,12 @@ Public Class TdsReader
             Case &H7F : Return I64()
             Case &H3B : Return BitConverter.ToSingle(Bytes(4), 0)
             Case &H3E : Return BitConverter.ToDouble(Bytes(8), 0)
-            Case &H3C : Return Money8()
-            Case &H7A : Return CDec(I32()) / 10000D
             Case &H3D : Return DateTime8()
-            Case &H3A : Return SmallDateTime()
-            Case &H24, &H26, &H68, &H6D, &H6E, &H6F
+            Case &H26, &H68, &H6D, &H6F
                 B() ' max length
                 Dim n As Integer = B()
                 If n = 0 Then Return Nothing
                 Select Case t
-                    Case &H24 : Return New Guid(Bytes(16))
                     Case &H68 : Return B() <> 0
                     Case &H26
                         Select Case n
@@ -162,11 +150,7 @@ Public Class TdsReader
                     Case &H6D
                         If n = 4 Then Return BitConverter.ToSingle(Bytes(4), 0)
                         Return BitConverter.ToDouble(Bytes(8), 0)
-                    Case &H6E
-                        If n = 4 Then Return CDec(I32()) / 10000D
-                        Return Money8()
                     Case Else
-                        If n = 4 Then Return SmallDateTime()
                         Return DateTime8()
                 End Select
             Case &H6A, &H6C
@@ -180,24 +164,6 @@ Public Class TdsReader
                 digits = digits.PadLeft(scale + 1, "0"c)
                 Dim txt As String = If(scale > 0, digits.Substring(0, digits.Length - scale) & "." & digits.Substring(digits.Length - scale), digits)
                 Return Decimal.Parse(If(positive, "", "-") & txt, CultureInfo.InvariantCulture)
-            Case &H28
-                If B() = 0 Then Return Nothing
-                Return New DateTime(1, 1, 1).AddDays(UInt(3))
-            Case &H29
-                Dim scale As Integer = B()
-                Dim n As Integer = B()
-                If n = 0 Then Return Nothing
-                Return New TimeSpan(UInt(n) * CLng(Math.Pow(10, 7 - scale)))
-            Case &H2A, &H2B
-                Dim scale As Integer = B()
-                Dim n As Integer = B()
-                If n = 0 Then Return Nothing
-                Dim tlen As Integer = If(t = &H2A, n - 3, n - 5)
-                Dim ticks As Long = UInt(tlen) * CLng(Math.Pow(10, 7 - scale))
-                Dim d As DateTime = New DateTime(1, 1, 1).AddDays(UInt(3)).AddTicks(ticks)
-                If t = &H2A Then Return d
-                Dim offMin As Integer = BitConverter.ToInt16(Bytes(2), 0)
-                Return New DateTimeOffset(d.AddMinutes(offMin), TimeSpan.FromMinutes(offMin))
             Case &HE7, &HEF, &HA7, &HAF, &HA5, &HAD
                 Dim maxLen As Integer = U16()
                 Dim isChar As Boolean = t <> &HA5 AndAlso t <> &HAD
@@ -217,20 +183,10 @@ Public Class TdsReader
         Throw New NotSupportedException("parameter type 0x" & t.ToString("X2") & " is not supported")
     End Function
 
-    Private Function Money8() As Decimal
-        Dim hi As Long = I32()
-        Dim lo As Long = CLng(CUInt(I32() And &HFFFFFFFFL))
-        Return CDec((hi << 32) Or lo) / 10000D
-    End Function
     Private Function DateTime8() As DateTime
         Dim days As Integer = I32()
         Dim ticks As Long = I32() And &HFFFFFFFFL
         Return New DateTime(1900, 1, 1).AddDays(days).AddMilliseconds(Math.Round(ticks * 10.0 / 3.0))
-    End Function
-    Private Function SmallDateTime() As DateTime
-        Dim days As Integer = U16()
-        Dim mins As Integer = U16()
-        Return New DateTime(1900, 1, 1).AddDays(days).AddMinutes(mins)
     End Function
 End Class
 
@@ -473,11 +429,9 @@ Public Class TdsSession
                     Dim n As Integer = rd.FieldCount
                     Dim names(n - 1) As String
                     Dim types(n - 1) As Type
-                    Dim pgTypes(n - 1) As String
                     For i As Integer = 0 To n - 1
                         names(i) = rd.GetName(i)
                         types(i) = rd.GetFieldType(i)
-                        pgTypes(i) = rd.GetDataTypeName(i)
                     Next
                     Dim rows As New List(Of Object())
                     While rd.Read()
@@ -487,7 +441,7 @@ Public Class TdsSession
                         Next
                         rows.Add(vals)
                     End While
-                    ResultSet.Write(w, names, types, pgTypes, rows)
+                    ResultSet.Write(w, names, types, rows)
                     w.Done(doneTok, more Or &H10, &HC1, rows.Count)
                 Else
                     rd.Close()
@@ -513,9 +467,9 @@ End Class
 
 ' COLMETADATA and ROW tokens for one buffered PostgreSQL result.
 Public Module ResultSet
-    Private Enum Kind : Int4 : Int8 : Flt : Dec : Bit : DateTm : Tm : Uid : Bin : Str : End Enum
+    Private Enum Kind : Int4 : Int8 : Flt : Dec : Bit : DateTm : Bin : Str : End Enum
 
-    Public Sub Write(w As TdsWriter, names As String(), types As Type(), pgTypes As String(), rows As List(Of Object()))
+    Public Sub Write(w As TdsWriter, names As String(), types As Type(), rows As List(Of Object()))
         Dim n As Integer = names.Length
         Dim kinds(n - 1) As Kind
         Dim scales(n - 1) As Integer
@@ -532,12 +486,8 @@ Public Module ResultSet
                 kinds(i) = Kind.Flt
             ElseIf t Is GetType(Decimal) Then
                 kinds(i) = Kind.Dec
-            ElseIf t Is GetType(DateTime) OrElse t Is GetType(DateTimeOffset) Then
+            ElseIf t Is GetType(DateTime) Then
                 kinds(i) = Kind.DateTm
-            ElseIf t Is GetType(TimeOnly) OrElse (t Is GetType(TimeSpan) AndAlso pgTypes(i).StartsWith("time")) Then
-                kinds(i) = Kind.Tm
-            ElseIf t Is GetType(Guid) Then
-                kinds(i) = Kind.Uid
             ElseIf t Is GetType(Byte()) Then
                 kinds(i) = Kind.Bin
             Else
@@ -568,8 +518,6 @@ Public Module ResultSet
                 Case Kind.Flt : w.B(&H6D) : w.B(8)
                 Case Kind.Dec : w.B(&H6A) : w.B(17) : w.B(38) : w.B(scales(i))
                 Case Kind.DateTm : w.B(&H6F) : w.B(8)
-                Case Kind.Tm : w.B(&H29) : w.B(7)
-                Case Kind.Uid : w.B(&H24) : w.B(16)
                 Case Kind.Bin : w.B(&HA5) : w.U16(&HFFFF)
                 Case Kind.Str
                     w.B(&HE7) : w.U16(If(maxStr(i) <= 4000, 8000, &HFFFF)) : w.Bytes(TdsWriter.Collation)
@@ -624,13 +572,8 @@ Public Module ResultSet
                 Array.Copy(raw, buf, Math.Min(raw.Length, 16))
                 w.B(17) : w.B(If(d < 0, 0, 1)) : w.Bytes(buf)
             Case Kind.DateTm
-                Dim dt As DateTime
-                If TypeOf v Is DateTimeOffset Then
-                    dt = CType(v, DateTimeOffset).LocalDateTime
-                Else
-                    dt = CDate(v)
-                    If dt.Kind = DateTimeKind.Utc Then dt = dt.ToLocalTime()
-                End If
+                Dim dt As DateTime = CDate(v)
+                If dt.Kind = DateTimeKind.Utc Then dt = dt.ToLocalTime()
                 Dim days As Integer = (dt.Date - New DateTime(1900, 1, 1)).Days
                 Dim t300 As Long = CLng(Math.Round(dt.TimeOfDay.Ticks * 300.0 / TimeSpan.TicksPerSecond))
                 If t300 >= 300L * 86400 Then
@@ -638,14 +581,6 @@ Public Module ResultSet
                     t300 = 0
                 End If
                 w.B(8) : w.I32(days) : w.I32(t300)
-            Case Kind.Tm
-                Dim ticks As Long = If(TypeOf v Is TimeOnly, CType(v, TimeOnly).Ticks, CType(v, TimeSpan).Ticks)
-                w.B(5)
-                For i As Integer = 0 To 4
-                    w.B(ticks >> (8 * i))
-                Next
-            Case Kind.Uid
-                w.B(16) : w.Bytes(CType(v, Guid).ToByteArray())
         End Select
     End Sub
 End Module

@@ -113,8 +113,6 @@ Public Module Translate
         If TypeOf v Is String Then Return "'" & CStr(v).Replace(Chr(0), "").Replace("'", "''") & "'"
         If TypeOf v Is Boolean Then Return If(CBool(v), "'1'", "'0'")
         If TypeOf v Is DateTime Then Return "'" & CDate(v).ToString("yyyy-MM-dd HH:mm:ss.fff", Inv) & "'"
-        If TypeOf v Is DateTimeOffset Then Return "'" & CType(v, DateTimeOffset).ToString("yyyy-MM-dd HH:mm:ss.fffffffzzz", Inv) & "'"
-        If TypeOf v Is TimeSpan Then Return "'" & CType(v, TimeSpan).ToString("c", Inv) & "'"
         If TypeOf v Is Byte() Then
             Dim b As Byte() = CType(v, Byte())
             Return "'\x" & Convert.ToHexString(b) & "'"
