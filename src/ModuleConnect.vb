@@ -50,9 +50,7 @@ Module ModuleConnect
     End Function
 
     Public Function MyCon1() As SqlConnection
-        Dim cn As New SqlConnection
-        DBConnect1(cn)
-        Return cn
+        Return New SqlConnection(ConfigurationManager.ConnectionStrings("DBConnect1").ConnectionString)
     End Function
 
     Public Sub DBdisConnect1(ByRef cn As SqlConnection)

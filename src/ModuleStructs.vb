@@ -11,8 +11,8 @@ Module ModuleStructs
     Public Sub OpenLocalConnection()
         Dim qryx As String = ""
         cnLocal = New ADODB.ConnectionClass
-        cnLocal.CursorLocation = 3
         cnLocal = New ADODB.ConnectionClass
+        cnLocal.CursorLocation = 3
         cnLocal.CommandTimeout = 0
         cnLocal.ConnectionString = System.Configuration.ConfigurationManager.ConnectionStrings("ADODB").ConnectionString
 

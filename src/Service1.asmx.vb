@@ -44,7 +44,7 @@ Partial Public Class Service1
                 sqlcmd.Dispose()
                 DBdisConnect1(cnX)
             End If
-            ivalue = 1
+            If ivalue > 0 Then ivalue = 1
 
         Catch ex As Exception
             Return ivalue
@@ -67,7 +67,7 @@ Partial Public Class Service1
                 sqlcmd.Dispose()
                 DBdisConnect1(cnX)
             End If
-            ivalue = 1
+            If ivalue > 0 Then ivalue = 1
 
         Catch ex As Exception
             Return ivalue
@@ -197,13 +197,16 @@ Partial Public Class Service1
                     dr.NextResult()
                 Else
                     varResult = 1 & "Access Denied... Invalid Users!!!"
+                    dr.Close()
+                    DBdisConnect1(cn)
                     Return "False"
                 End If
                 dr.Close()
                 c.Dispose()
+                DBdisConnect1(cn)
             End If
         Catch ex As Exception
-            MsgBox(ex.Message)
+            ret = ex.Message
             varResult = 1
         End Try
         Return varResult
@@ -1171,7 +1174,9 @@ Partial Public Class Service1
                 DBdisConnect1(cn)
             Else
             End If
-            If vdisabled = False Then
+            If Val(varvalue) < 1 Then
+                varvalue = -1
+            ElseIf vdisabled = False Then
                 varvalue = 11
             Else
                 varvalue = 10
@@ -1523,9 +1528,10 @@ Partial Public Class Service1
                 End If
                 dr.Close()
                 c.Dispose()
+                DBdisConnect1(cn)
             End If
         Catch ex As Exception
-            MsgBox(ex.Message)
+            ret = ex.Message
             varResult = False
         End Try
         Return varResult
@@ -1541,7 +1547,7 @@ Partial Public Class Service1
                 vsql = "SELECT TOP 1  username, dbo.users.password" & _
                                  " from users WHERE  users.username = @username" & _
                                 " and users.password = @password"
-                Dim cmd3 As New SqlCommand(vsql, MyCon1())
+                Dim cmd3 As New SqlCommand(vsql, cnSQL)
 
                 cmd3.Parameters.AddWithValue("@username", User.Trim)
                 cmd3.Parameters.AddWithValue("@password", Password.Trim)
@@ -1552,9 +1558,12 @@ Partial Public Class Service1
                 If dr2.HasRows Then
                     varValue = dr2.Item("username").ToString
                 End If
+                dr2.Close()
+                cmd3.Dispose()
+                DBdisConnect1(cnSQL)
             End If
         Catch ex As Exception
-            MsgBox(ex.Message)
+            ret = ex.Message
         End Try
         Return varValue
     End Function
@@ -2252,7 +2261,7 @@ Partial Public Class Service1
             Dim cn As New SqlConnection
 
             If DBConnect1(cn) Then
-                Dim s As String = "SELECT etcno,etcname FROM etcinfo;"
+                Dim s As String = "SELECT etcinfo.etcno,etcname FROM etcinfo INNER JOIN petcusers ON petcusers.etcno=etcinfo.etcno WHERE petcusers.username=@username;"
                 Dim c As New SqlCommand(s, cn)
                 Dim dr As SqlDataReader
                 c.Parameters.AddWithValue("@username", username.Trim)
@@ -2509,7 +2518,7 @@ Partial Public Class Service1
                     Dim cn As New SqlConnection
 
                     If DBConnect1(cn) Then
-                        Dim s As String = "SELECT CONCAT(lname,', ',fname,' ', mname) AS fullname FROM petcop WHERE tesdaexpiry <= NOW() AND disabled=0 AND etcno=@etcno;"
+                        Dim s As String = "SELECT CONCAT(lname,', ',fname,' ', mname) AS fullname FROM petcop WHERE tesdaexpiry <= GETDATE() AND disabled=0 AND etcno=@etcno;"
                         Dim c As New SqlDataAdapter(s, cn)
 
                         c.SelectCommand.Parameters.AddWithValue("@etcno", sess.etcno)

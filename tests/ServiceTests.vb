@@ -166,6 +166,7 @@ Public Class ServiceTests
         Assert.Equal("1", service.MachineInfo("6", "app.exe", "App", "2.5"))
         Assert.Equal("6~PC6~app.exe~App~2.5~C:\app~1", service.MachineInterface("6", "PC6"))
         Assert.Equal("False", service.MachineInterface("6", "NO-PC"))
+        Assert.Equal("1", service.MachineInterface("six", "PC6"))
         Dim machine As DataTable = service.GetMachineName("6", "PC6", "HDD6", Nothing).Tables(0)
         Assert.Equal("2.5", machine.Rows(0)("productversion"))
     End Sub
@@ -313,10 +314,11 @@ Public Class ServiceTests
         Exec("INSERT INTO petcusers (username, pw, etcno, userrole, disabled) VALUES ('op15', 'old', 15, 2, 0)")
         Exec("INSERT INTO loginsession (etcno, pcid, username, usersession, ipaddress, appversionid, logintimestamp) VALUES (15, @p0, 'op15', 'S15', '127.0.0.1', 1, @p1)", pcid, Now)
         Exec("INSERT INTO petcop (etcno, lname, fname, mname, tesdaexpiry, disabled) VALUES (15, 'Cruz', 'Juan', 'S', @p0, 0)", Today.AddDays(-1))
+        Exec("INSERT INTO etcinfo (etcno, etcname) VALUES (16, 'ETC 16')")
         Exec("INSERT INTO etcinfo (etcno, etcname) VALUES (15, 'ETC 15')")
 
         Assert.Equal(15, service.PCETCNO(pcid, "XT", "2.0"))
-        Assert.Equal(CInt(Exec("SELECT etcno FROM etcinfo")), service.UserETCNO("op15", "XT", "2.0"))
+        Assert.Equal(15, service.UserETCNO("op15", "XT", "2.0"))
         Assert.Equal(2, service.GetUserRole("op15"))
         Assert.Equal(1, service.ChangePassword("S15", "old", "new"))
         Assert.Equal("new", Exec("SELECT pw FROM petcusers WHERE username = 'op15'"))
