@@ -936,8 +936,9 @@ Partial Public Class Service1
                     cmd.Connection = cnX
                     cmd.ExecuteNonQuery()
                     cmd.Dispose()
+                    DBdisConnect1(cnX)
                 Else
-
+                    DBdisConnect1(cnX)
                     Return RUN
 
                 End If
@@ -1072,6 +1073,7 @@ Partial Public Class Service1
                             cmd.Connection = CN1
                             cmd.ExecuteNonQuery()
                             cmd.Dispose()
+                            DBdisConnect1(CN1)
                         Else
                             Return retvarnum
                         End If
@@ -1439,6 +1441,7 @@ Partial Public Class Service1
                         End If
                         dr.Close()
                         cmdx.Dispose()
+                        DBdisConnect1(CN4)
                     End If
                     rs.Fields("test_ave_d").Value = Val(!xstest_ave_d)
                     rs.Fields("test_co").Value = Val(!xstest_co)
@@ -2073,7 +2076,7 @@ Partial Public Class Service1
                                 DBdisConnect7(cnCxl)
                                 Exit For
                             End If
-
+                            DBdisConnect7(cnCxl)
                         End If
                     ElseIf VRET = 3 Then
                         If Len(numplate) > 8 Then
