@@ -58,13 +58,11 @@ Public Class ServiceTests
         Return OneRow("mvtdata", pairs.ToArray)
     End Function
 
-    ' Job 1
     <Fact>
     Public Sub GetWSVersionAnswersTheAssemblyVersion()
         Assert.Equal("1.0.0.0", service.GetWSVersion())
     End Sub
 
-    ' Job 2
     <Fact>
     Public Sub ActivatePCActivatesOnceWithAnIssuedCode()
         OpenSchedule()
@@ -88,7 +86,7 @@ Public Class ServiceTests
         Assert.Equal(0, service.isPCActivated(2, "HDD-2C", "NIC-2C"))
     End Sub
 
-    ' Job 3, and what WebLogin's answer rests on
+    ' An ETC with its user, config, region and machine rows, as WebLogin reads them.
     Private Shared Sub AddEtc(etcno As Integer, expired As Date, dtiExpired As Date)
         Exec("INSERT INTO users (fullname, username, password, etcno) VALUES ('Juan Cruz', @p1, 'pw', @p0)", etcno, "user" & etcno)
         Exec("INSERT INTO tblconfig (etcno, isdisabled, iswindowsdisabled) VALUES (@p0, 0, 0)", etcno)
@@ -127,7 +125,7 @@ Public Class ServiceTests
         Assert.Equal("3~OTHER~PC9", service.WebLogin("user31", "pw", "OTHER", "PC9", "31"))
     End Sub
 
-    ' Job 4: the expiry switch holds for the rest of the process, so a date far ahead lifts it again.
+    ' The expiry switch holds for the rest of the process, so a date far ahead lifts it again.
     <Fact>
     Public Sub DoneWithAPastDateStopsWebLogin()
         AddEtc(4, Today.AddYears(1), Today.AddYears(1))
@@ -140,7 +138,6 @@ Public Class ServiceTests
         Assert.StartsWith("0", service.WebLogin("user4", "pw", "HDD", "PC1", "4"))
     End Sub
 
-    ' Job 5
     <Fact>
     Public Sub AccessLevelFollowsTheConfigRows()
         Exec("INSERT INTO tblconfig (etcno, isdisabled, iswindowsdisabled) VALUES (5, 0, 0)")
@@ -156,7 +153,6 @@ Public Class ServiceTests
         Assert.Equal("", service.GetAccess("user5", "wrong"))
     End Sub
 
-    ' Job 6
     <Fact>
     Public Sub MachineInfoChangesWhatMachineInterfaceReturns()
         Exec("INSERT INTO tblmachine2 (etcno, computername, origfilename, productname, productversion, filepath, active) VALUES (6, 'PC6', 'app.exe', 'App', '1.0', 'C:\app', 1)")
@@ -171,7 +167,6 @@ Public Class ServiceTests
         Assert.Equal("2.5", machine.Rows(0)("productversion"))
     End Sub
 
-    ' Job 7
     <Fact>
     Public Sub LookupTablesAreServedAndUpdateFlagsReset()
         Exec("INSERT INTO tblmodel (dscmodel) VALUES ('2020')")
@@ -198,7 +193,6 @@ Public Class ServiceTests
         Assert.Equal(" No title", service.ITNAME("70"))
     End Sub
 
-    ' Job 8
     <Fact>
     Public Sub ConductorsOfAnEtcAreServed()
         Exec("INSERT INTO tblconduct (etcno, tesdanum, firstconduct, lastconduct, expiration_date, lto_expired, swidisable) VALUES (8, 'T-81', 'Juan', 'Cruz', @p0, @p1, 0)", Today.AddDays(-1), Today.AddYears(1))
@@ -215,7 +209,6 @@ Public Class ServiceTests
         Assert.Equal("11", service.Get_TESDA_VAL("8", "T-89"))
     End Sub
 
-    ' Job 9
     <Fact>
     Public Sub LibraryUpdatesAreServedUntilMarked()
         Exec("INSERT INTO tbl_lib_updates (petc_no, lib_number, lib_desc, swi_updated) VALUES (9, 'L1', 'First', 0)")
@@ -228,7 +221,6 @@ Public Class ServiceTests
         Assert.Equal(0, service.GetTbLibrary("9", ds).Tables(0).Rows.Count)
     End Sub
 
-    ' Job 10
     <Fact>
     Public Sub UploadedTransactionsAreStored()
         Exec("INSERT INTO etcinfo (etcno, etcname, etcint) VALUES (10, 'ETC 10', 'E10')")
@@ -242,7 +234,6 @@ Public Class ServiceTests
         Assert.Equal(23, service.UploadTransaction(Transaction(10, "PLT10")))
     End Sub
 
-    ' Job 11
     <Fact>
     Public Sub UploadedPicturesAreServedBack()
         Dim picture As String = New String("A"c, 6000)
@@ -255,7 +246,6 @@ Public Class ServiceTests
         Assert.Equal("CEC11", image.Rows(0)("cec"))
     End Sub
 
-    ' Job 12
     <Fact>
     Public Sub ConfirmationCodesAreCopiedToTheTransaction()
         Exec("INSERT INTO tblmiddle (etcno, idtrans, numplate, cec_no, statuscode, statusdesc, cdeconfirm, swi_etc) VALUES (12, 121, 'PLT12', 'CEC12', 1, 'Passed', 'CONF12', 0)")
@@ -274,7 +264,6 @@ Public Class ServiceTests
         Assert.Equal(3, Exec("SELECT statuscode FROM newcarinfo WHERE idtrans = 122"))
     End Sub
 
-    ' Job 13
     <Fact>
     Public Sub ReportsCountTheEtcsTransactions()
         Exec("INSERT INTO tblmiddle (etcno, idtrans, numplate, cec_no, statuscode, datetime_inserted) VALUES (13, 131, 'PLT13', 'CEC13', 1, @p0)", #12/10/2026 10:00:00 AM#)
@@ -290,7 +279,6 @@ Public Class ServiceTests
         Assert.Equal(1L, capping.Rows(0)("total"))
     End Sub
 
-    ' Job 14
     <Fact>
     Public Sub PlateSearchLooksInEveryTableInTurn()
         Exec("INSERT INTO lto (plate_no, mv_file_no, mv_owner, chassis_no, engine_no, make, fuel_type, color, classification, year_model) VALUES ('LTO14', 'MV14', 'Pedro', 'CH', 'EN', 'Honda', 'Gas', 'Blue', 'Private', '2019')")
@@ -303,7 +291,6 @@ Public Class ServiceTests
         Assert.Equal("11", service.Get_PLATE_SEARCH("NONE14"))
     End Sub
 
-    ' Job 15
     <Fact>
     Public Sub XtClientWorksThroughItsSession()
         OpenSchedule()
