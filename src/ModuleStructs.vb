@@ -9,8 +9,6 @@ Module ModuleStructs
     Public cnLocal As New ADODB.Connection
 
     Public Sub OpenLocalConnection()
-        Dim qryx As String = ""
-        cnLocal = New ADODB.ConnectionClass
         cnLocal = New ADODB.ConnectionClass
         cnLocal.CursorLocation = 3
         cnLocal.CommandTimeout = 0
