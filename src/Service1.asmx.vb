@@ -192,7 +192,6 @@ Partial Public Class Service1
                 dr = c.ExecuteReader()
                 dr.Read()
                 If dr.HasRows Then
-                    Dim productversion As String = dr.Item("productversion").ToString
                     varResult = dr.Item("ETCNO").ToString + "~" + dr.Item("computername").ToString + "~" + dr.Item("Origfilename").ToString + "~" + dr.Item("productname").ToString + "~" + dr.Item("productversion").ToString + "~" + dr.Item("filepath").ToString + "~" + dr.Item("Active").ToString
                     dr.NextResult()
                 Else
@@ -303,15 +302,11 @@ Partial Public Class Service1
 
             Dim ret As String = ""
             Dim cn As New SqlConnection
-            Dim cner As New SqlConnection
             Dim varetcname As String = ""
             Dim v1 As String = ""
             Dim v2 As String = ""
             Dim v3 As String = ""
-            Dim v4 As String = ""
             Dim vetcformat As String = ""
-            Dim authnum As String = ""
-            Dim varvalue As String = ""
 
             'Windows Disabled
             Dim varwindowsdisabled As String = ""
@@ -320,7 +315,6 @@ Partial Public Class Service1
             If DBConnect1(cn) Then
                 qstatus = 0
                 For qstatus = 0 To 5
-                    qstatus = qstatus + 0
                     Dim s As String = ""
                     If qstatus = 1 Then
                         s = "SELECT getdate() AS SERVERDATE ,fullname,username,password,isdisabled,ishardvalidation,hassearching,users.etcno  FROM users,tblconfig  WHERE username= @username AND password =@password and users.etcno = @etcno;"
@@ -335,7 +329,6 @@ Partial Public Class Service1
                         dr = c.ExecuteReader()
                         dr.Read()
                         If dr.HasRows Then
-                            Dim vsim As String = dr.Item("isDisabled").ToString
                             If dr.Item("ISDISABLED").ToString = "-1" Then
                                 ret = 6 & "|Access Denied..!!!"
                                 Exit For
@@ -343,7 +336,6 @@ Partial Public Class Service1
 
                             ret = 0 & dr.Item("SERVERDATE").ToString & "|" & dr.Item("fullname").ToString
                             v2 = ret
-                            Dim win As String = dr.Item("IsWindowsdisabled").ToString
                             If dr.Item("IsWindowsdisabled").ToString <> "0" Then
                                 varwindowsdisabled = "-1"
                             Else
@@ -484,7 +476,6 @@ Partial Public Class Service1
         Try
 
             SERIESD = New DataSet
-            Dim SESS As sessionstruct = sessionstructinit()
             Dim CN1 As New SqlClient.SqlConnection
 
             If DBConnect1(CN1) Then
@@ -535,7 +526,6 @@ Partial Public Class Service1
         Dim DS1 As New DataSet
         Try
             CONDUCTD = New DataSet
-            Dim SESS As sessionstruct = sessionstructinit()
             Dim CN1 As New SqlClient.SqlConnection
 
             If DBConnect1(CN1) Then
@@ -567,7 +557,6 @@ Partial Public Class Service1
 
         Try
             COLORD = New DataSet
-            Dim SESS As sessionstruct = sessionstructinit()
             Dim CN1 As New SqlClient.SqlConnection
 
 
@@ -596,12 +585,10 @@ Partial Public Class Service1
     <WebMethod()> _
     Public Function GetTblMAKE(ByVal etcno As String, ByRef MAKED As DataSet) As DataSet
         Dim DS1 As New DataSet
-        Dim SESS As sessionstruct
 
         Try
 
             MAKED = New DataSet
-            SESS = sessionstructinit()
             Dim CN1 As New SqlClient.SqlConnection
 
             If DBConnect1(CN1) Then
@@ -627,7 +614,6 @@ Partial Public Class Service1
         Dim DS As New DataSet
         Try
             TMPDS = New DataSet
-            Dim SESS As sessionstruct = sessionstructinit()
             Dim CN1 As New SqlConnection
             If DBConnect1(CN1) Then
 
@@ -782,7 +768,6 @@ Partial Public Class Service1
         Try
 
             TMPDS = New DataSet
-            Dim SESS As sessionstruct = sessionstructinit()
             Dim CN1 As New SqlConnection
             If DBConnect1(CN1) Then
 
@@ -894,7 +879,6 @@ Partial Public Class Service1
         Try
 
             TMPDS = New DataSet
-            Dim SESS As sessionstruct = sessionstructinit()
 
             Dim CN1002 As New SqlConnection
 
@@ -1028,8 +1012,6 @@ Partial Public Class Service1
     Public Function Get_C_CODE(ByVal etcno As String, ByVal idtrans As String, ByVal numplate As String, ByVal cec_no As String) As String
         Dim retvarnum As String = ""
         Try
-            Dim varcimacode As String = ""
-            Dim CN21002 As New SqlConnection
 
             Dim CN4 As New SqlConnection
             Dim CN1 As New SqlConnection
@@ -1232,7 +1214,6 @@ Partial Public Class Service1
                             " );"
                     Dim sqlcmd As New SqlCommand(vsqlI, cn)
 
-                    Dim vswimotor As Object = !xsswimotor
                     Dim vreprintx As Boolean = !xsreprint
                     Dim vretestx As Boolean = !xsretest
                     Dim vswimotorx As Boolean = !xsswimotor
@@ -1365,17 +1346,13 @@ Partial Public Class Service1
         OpenLocalConnection()
 
         Dim varretval As String = ""
-        Dim cn As New SqlConnection
         Try
             'UPLOAD DATA PHASE I
 
             With MVDS.Tables("mvtdata").Rows(0)
-                Dim vsql As String = ""
-                Dim cmd As New SqlCommand(vsql, cn)
                 Dim rs As ADODB.Recordset = New ADODB.RecordsetClass
 
                 Dim vreprint As Boolean = !xsreprint 'Re-Print
-                Dim vTESDA As String = !xsTESDA
                 Dim vretest As Boolean = !xsretest
                 Dim vswimotor As Boolean = !xsswimotor
                 Dim vswicompany As Boolean = !xsswicompany
@@ -1399,13 +1376,9 @@ Partial Public Class Service1
                     rs.Fields("chassis_no").Value = Left(!xschassis_no, 40)
                     rs.Fields("engine_no").Value = Left(!xsengine_no, 40)
 
-                    Dim vmvt As String = ""
-                    vmvt = Left(!xsmv_type, 40)
-
                     rs.Fields("mv_type").Value = Left(!xsmv_type, 40)
                     rs.Fields("make").Value = Left(!xsmake, 50)
                     rs.Fields("fuel_type").Value = Left(!xsfuel_type, 10)
-                    Dim vcolor As String = Left(!xscolor, 10)
                     rs.Fields("color").Value = Left(!xscolor, 10)
 
                     rs.Fields("classification").Value = Left(!xsclassification, 35)
@@ -1422,7 +1395,6 @@ Partial Public Class Service1
                     rs.Fields("datetime_tested").Value = !xsdatetime_tested
 
                     rs.Fields("test_purpose").Value = Left(!xstest_purpose, 50)
-                    Dim vcecno As String = ""
                     Dim varetcint As String = ""
                     Dim CN4 As New SqlConnection
                     If DBConnect1(CN4) Then
@@ -1433,10 +1405,8 @@ Partial Public Class Service1
                         dr = cmdx.ExecuteReader()
                         dr.Read()
                         If dr.HasRows Then
-                            vcecno = dr.Item("etcname").ToString
                             varetcint = dr.Item("etcint").ToString
                         Else
-                            vcecno = " "
                             varetcint = ""
                         End If
                         dr.Close()
@@ -1578,7 +1548,6 @@ Partial Public Class Service1
         Try
             Dim vcount As Integer = 0
             Dim cn As New SqlConnection
-            Dim vvalresult As String = ""
             Dim vlevelconfig As String = ""
             Dim vlevelmachineconfig As String = ""
             Dim vlevelwin As String = ""
@@ -1587,7 +1556,6 @@ Partial Public Class Service1
 
                 vcount = 0
                 For vcount = 0 To 2
-                    vcount = vcount + 0
                     Dim s As String = ""
                     If vcount = 1 Then
                         s = "SELECT TOP 1  * from tblconfig" & _
@@ -1599,7 +1567,6 @@ Partial Public Class Service1
                         dr.Read()
 
                         If dr.HasRows Then
-                            Dim vsim As String = dr.Item("isDisabled").ToString
                             If dr.Item("ISDISABLED").ToString = "-1" Then
                                 varResult = 6 & "|Access Denied..Pls. Contact CCare!!!"
                                 vlevelconfig = varResult
@@ -1669,13 +1636,7 @@ Partial Public Class Service1
 
                     Dim sqlcmd As New SqlCommand(vsql, cn)
 
-                    Dim vnumplate As Object = !x1numplate
                     Dim videtrans As Object = !X1idtrans
-                    Dim varcecno As String
-                    Try
-                        varcecno = !xcecno 'new for db with cecno
-                    Catch ex As Exception
-                    End Try
 
                     sqlcmd.Parameters.AddWithValue("@numplate", !x1numplate)
                     sqlcmd.Parameters.AddWithValue("@etcno", !x1etcno)
@@ -1799,7 +1760,6 @@ Partial Public Class Service1
 
             End If
 
-            Dim sql2 As String = ""
             Dim cnMysql As New MySqlConnection
             If MySqlDBConnectMysql(cnMysql) = True Then
                 sql3 = "select  top 1 * from lto where plate_no = @numplate ORDER BY RECID DESC"
@@ -1890,7 +1850,6 @@ Partial Public Class Service1
             If DBConnect3(cnC) Then
                 VRET = 0
                 For VRET = 0 To 4
-                    VRET = VRET + 0
 
                     If VRET = 1 Then
                         If Len(numplate) > 8 Then
@@ -2330,8 +2289,6 @@ Partial Public Class Service1
         Try
 
             TMPDS = New DataSet
-            ' Declare structure
-            Dim SESS As sessionstruct = sessionstructinit()
 
             Dim CN1 As New SqlConnection
 
