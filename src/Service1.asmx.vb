@@ -1311,8 +1311,7 @@ Partial Public Class Service1
                     sqlcmd.Parameters.AddWithValue("@oth_province", !xComputername)
                     sqlcmd.Parameters.AddWithValue("@image", !xstrpic)
 
-                    Dim varzero As Integer = 0
-                    sqlcmd.Parameters.AddWithValue("@a5", varzero)
+                    sqlcmd.Parameters.AddWithValue("@a5", 0)
 
                     sqlcmd.ExecuteNonQuery()
                     sqlcmd.Dispose()
@@ -1636,11 +1635,9 @@ Partial Public Class Service1
 
                     Dim sqlcmd As New SqlCommand(vsql, cn)
 
-                    Dim videtrans As Object = !X1idtrans
-
                     sqlcmd.Parameters.AddWithValue("@numplate", !x1numplate)
                     sqlcmd.Parameters.AddWithValue("@etcno", !x1etcno)
-                    sqlcmd.Parameters.AddWithValue("@idtrans", videtrans)
+                    sqlcmd.Parameters.AddWithValue("@idtrans", !X1idtrans)
                     sqlcmd.Parameters.AddWithValue("@strpic", !xstrpic)
                     sqlcmd.Parameters.AddWithValue("@dtecreated", !xdtecreated)
                     sqlcmd.Parameters.AddWithValue("@picpath", !xpicpath)
